@@ -425,6 +425,7 @@ L0:
     End Function
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        If Not dbConn1 Is Nothing Then Exit Sub 'Mono lädt das Formular erneut, wenn ShowInTaskbar das Fenster neu erzeugt.
         ToolStripStatusLabel1.Text = "Version:" & Application.ProductVersion & ""
 
         ftWords = New Dictionary(Of String, Integer)  'Array das die Wortliste enthält.
@@ -456,7 +457,7 @@ L0:
                 sDBPath = glbDatenpfad & "frindex.mdb"
             Else
                 sDBPath = Application.ExecutablePath
-                sDBPath = sDBPath.Substring(0, sDBPath.LastIndexOf("\")) & "\frIndex.mdb"
+                sDBPath = sDBPath.Substring(0, sDBPath.LastIndexOf(IO.Path.DirectorySeparatorChar)) & "\frIndex.mdb"
             End If
 
             If Dir(sDBPath) = "" Then
@@ -797,12 +798,14 @@ L0:
         End If
         Dim row As DataRow
 
+        Dim sLastKey As String = ""
         For Each row In dtIndex.Rows()
             Try
-                If mode = 0 Then
+                If mode = 0 And row("Name") <> sLastKey Then
                     sSQL = "DELETE  FROM " & tbl2 & " WHERE Code='" & sCode & "' AND Name='" & Escape(row("Name")) & "'"
                     ExecuteSQL(dbConn1, sSQL)
                 End If
+                sLastKey = row("Name")
 
                 sSQL = "INSERT INTO " & tbl2 & "(idWort,Code,Name) VALUES (" & row(0) & ",'" & row(1) & "','" & Escape(row(2)) & "')"
                 ExecuteSQL(dbConn1, sSQL)

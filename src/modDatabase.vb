@@ -13,13 +13,15 @@ Module modDatabase
     Declare Function LockWindowUpdate Lib "user32.dll" (ByVal hWndLock As IntPtr) As Boolean
 
     Public dbConn As System.Data.Common.DbConnection
+#If Not STUBS Then
     Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpSchlüsselName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
+#End If
     Public glbPWD, glbUID, glbServer, glbDatabase As String
     Public glbTrustedConnection As Boolean
     Public Const glbProvider As String = "Microsoft.ACE.OLEDB.12.0"
     Public IsODBC As Boolean
     Public Sub Main()
-
+        Application.Run(New Form1)
     End Sub
 
     ''' <summary>
@@ -305,7 +307,7 @@ Module modDatabase
         dbConn = Nothing
         If glbConfigFile = "" Then
             exemal = Application.ExecutablePath
-            exemal = exemal.Substring(0, exemal.LastIndexOf("\"))
+            exemal = exemal.Substring(0, exemal.LastIndexOf(Path.DirectorySeparatorChar))
             exemal = exemal & "\frprog.mdb.config"
         Else
             exemal = glbConfigFile
