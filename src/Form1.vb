@@ -798,14 +798,13 @@ L0:
         End If
         Dim row As DataRow
 
-        Dim sLastKey As String = ""
+        Dim deleted As New HashSet(Of String)
         For Each row In dtIndex.Rows()
             Try
-                If mode = 0 And row("Name") <> sLastKey Then
+                If mode = 0 And deleted.Add(row("Name")) Then
                     sSQL = "DELETE  FROM " & tbl2 & " WHERE Code='" & sCode & "' AND Name='" & Escape(row("Name")) & "'"
                     ExecuteSQL(dbConn1, sSQL)
                 End If
-                sLastKey = row("Name")
 
                 sSQL = "INSERT INTO " & tbl2 & "(idWort,Code,Name) VALUES (" & row(0) & ",'" & row(1) & "','" & Escape(row(2)) & "')"
                 ExecuteSQL(dbConn1, sSQL)
