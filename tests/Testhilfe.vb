@@ -1,5 +1,4 @@
 Imports System.Data.Common
-Imports System.Diagnostics
 Imports System.IO
 Imports Mono.Data.Sqlite
 Imports Npgsql
