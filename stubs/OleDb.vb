@@ -111,7 +111,6 @@ Namespace Global.System.Data.OleDb
         Private Function Befehl() As DbCommand
             Dim cmd As DbCommand = oConn.Inner.CreateCommand()
             Dim n As Integer = 0
-            Dim sDatum As String = CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern & " " & CultureInfo.CurrentCulture.DateTimeFormat.LongTimePattern
             Dim s As String = Regex.Replace(sSQL, "^\s*DELETE\s+\*\s+FROM", "DELETE FROM", RegexOptions.IgnoreCase)
 
             ' "?" außerhalb von Zeichenketten wird zu @p1, @p2, ...; Datumsliterale werden umgeschrieben.
@@ -122,7 +121,7 @@ Namespace Global.System.Data.OleDb
                         n += 1
                         Return "@p" & n
                     End If
-                    If Date.TryParseExact(m.Value.Substring(1, m.Value.Length - 2), sDatum, CultureInfo.CurrentCulture, DateTimeStyles.None, d) Then
+                    If Date.TryParseExact(m.Value.Substring(1, m.Value.Length - 2), "G", CultureInfo.CurrentCulture, DateTimeStyles.None, d) Then
                         Return "'" & d.ToString("yyyy-MM-dd HH:mm:ss") & "'"
                     End If
                     Return m.Value
