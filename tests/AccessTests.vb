@@ -47,8 +47,8 @@ Public Class AccessTests
             Dim aVorher = Lesen(Index(), "SELECT Wort, ID FROM ftWorte")
             ' I-1 ändert sich ohne neues sysLastChange, I-2 einen Monat nach seinem Stempel.
             Ausführen(Daten(), "UPDATE Inventargut SET Titel='Römische Amphore' WHERE Name='I-1';" &
-                      "UPDATE Inventargut SET Titel='Bronze Spiegelglas', sysLastChange='" & Now.AddMonths(1).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE Name='I-2';" &
-                      "DELETE FROM Adressen")
+                      "UPDATE Inventargut SET Titel='Bronze Spiegelglas', sysLastChange=@p0 WHERE Name='I-2';" &
+                      "DELETE FROM Adressen", Now.AddMonths(1))
             Klicken(f.Button1, f)
 
             Assert.Equal(Sortiert(aVorher.Concat({"spiegelglas|16"}).ToArray), Lesen(Index(), "SELECT Wort, ID FROM ftWorte"))

@@ -20,8 +20,8 @@ Public Class SqlServerTests
             Assert.Equal(Indexzeilen, Lesen(Postgres(), IndexAbfrage))
             Dim aVorher = Lesen(Postgres(), "SELECT Wort, ID FROM ftWorte")
 
-            Ausführen(Postgres(), "UPDATE Inventargut SET Titel='Bronze Spiegelglas', sysLastChange='" & Now.AddMonths(1).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE Name='I-2';" &
-                      "DELETE FROM Adressen")
+            Ausführen(Postgres(), "UPDATE Inventargut SET Titel='Bronze Spiegelglas', sysLastChange=@p0 WHERE Name='I-2';" &
+                      "DELETE FROM Adressen", Now.AddMonths(1))
             Klicken(f.Button1, f)
             Assert.Equal(Sortiert(aVorher.Concat({"spiegelglas|16"}).ToArray), Lesen(Postgres(), "SELECT Wort, ID FROM ftWorte"))
             Assert.Equal(Sortiert(Indexzeilen.Where(Function(z) z.EndsWith("|I-1")).Concat({"bronze|IN|I-2", "spiegelglas|IN|I-2", "fundort|IN|I-2", "köln|IN|I-2"}).ToArray),

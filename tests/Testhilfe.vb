@@ -69,9 +69,18 @@ Module Testhilfe
         Return conn
     End Function
 
-    Sub Ausführen(conn As DbConnection, sSQL As String)
+    ''' <summary>
+    ''' Führt die Anweisungen aus; die Werte stehen für @p0, @p1, ...
+    ''' </summary>
+    Sub Ausführen(conn As DbConnection, sSQL As String, ParamArray aWerte As Object())
         Using cmd = conn.CreateCommand()
             cmd.CommandText = sSQL
+            For i As Integer = 0 To aWerte.Length - 1
+                Dim p = cmd.CreateParameter()
+                p.ParameterName = "@p" & i
+                p.Value = aWerte(i)
+                cmd.Parameters.Add(p)
+            Next
             cmd.ExecuteNonQuery()
         End Using
     End Sub
