@@ -48,15 +48,15 @@ Namespace Global.System.Data.SqlClient
                     End If
                 Next
 
-                Using tr As NpgsqlTransaction = conn.BeginTransaction()
+                Using tr As NpgsqlTransaction = conn.BeginTransaction(),
+                      cmd As New NpgsqlCommand("INSERT INTO " & DestinationTableName & " (" & String.Join(", ", aSpalten) & ") VALUES (@p" & String.Join(", @p", aQuelle) & ")", conn, tr)
+                    cmd.CommandTimeout = BulkCopyTimeout
                     For Each row As DataRow In table.Rows
-                        Using cmd As New NpgsqlCommand("INSERT INTO " & DestinationTableName & " (" & String.Join(", ", aSpalten) & ") VALUES (@p" & String.Join(", @p", aQuelle) & ")", conn, tr)
-                            cmd.CommandTimeout = BulkCopyTimeout
-                            For Each i As Integer In aQuelle
-                                cmd.Parameters.AddWithValue("@p" & i, row(i))
-                            Next
-                            cmd.ExecuteNonQuery()
-                        End Using
+                        cmd.Parameters.Clear()
+                        For Each i As Integer In aQuelle
+                            cmd.Parameters.AddWithValue("@p" & i, row(i))
+                        Next
+                        cmd.ExecuteNonQuery()
                     Next
                     tr.Commit()
                 End Using

@@ -15,8 +15,8 @@ Partial Module modDatabase
                 sSektion = sZeile.Substring(1, sZeile.Length - 2).Trim
             Else
                 i = sZeile.IndexOf("=")
-                If i > 0 And String.Equals(sSektion, lpApplicationName, StringComparison.OrdinalIgnoreCase) _
-                    And String.Equals(sZeile.Substring(0, i).Trim, lpSchlüsselName, StringComparison.OrdinalIgnoreCase) Then
+                If i > 0 AndAlso String.Equals(sSektion, lpApplicationName, StringComparison.OrdinalIgnoreCase) _
+                    AndAlso String.Equals(sZeile.Substring(0, i).Trim, lpSchlüsselName, StringComparison.OrdinalIgnoreCase) Then
                     sWert = sZeile.Substring(i + 1).Trim
                     Exit For
                 End If
