@@ -274,8 +274,8 @@ L0:
         For Each sSuffix In vSufEnder
             If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, 1) Then
                 For Each x In Split("er,en", ",")
-                    If strContains(strSub(r1, Len(r1) - Len(sSuffix) - Len(i), 0), x, 1) Then
-                        sLow = strSub(sLow, 1, Len(sLow) - Len(sSuffix) - Len(i))
+                    If strContains(strSub(r1, Len(r1) - Len(sSuffix) - Len(x), 0), x, 1) Then
+                        sLow = strSub(sLow, 1, Len(sLow) - Len(sSuffix) - Len(x))
 
                         Exit For
                     Else
@@ -348,27 +348,23 @@ L0:
                     End If
                 Case "F", "V", "W" : code = code & "3"
                 Case "G", "K", "Q" : code = code & "4"
-                ' The C rules are separate Ifs, so one C can add several digits. For example,
-                ' "CARL" gives C=44, R=7, L=5, so "4475" before collapsing.
+                ' The first C rule that fits gives the one digit. For example, "CARL" gives
+                ' C=4, R=7, L=5, so "475", and "CLAUS" gives C=4, L=5, S=8, so "458".
                 Case "C" : If (i = 1) And (InStr("AHKLOQRUX", sNext) > 0) Then
                         code = code & "4"
-                    End If
-                    If sAkt <> "S" And sAkt <> "Z" And InStr("AHKOQUX", sNext) > 0 Then
+                    ElseIf sAkt <> "S" And sAkt <> "Z" And InStr("AHKOQUX", sNext) > 0 Then
                         code = code & "4"
-                    End If
-                    If sAkt = "S" Or sAkt = "Z" Then
+                    ElseIf sAkt = "S" Or sAkt = "Z" Then
                         code = code & "8"
-                    End If
-                    If (i = 1) And (InStr("AHKLOQRUX", sNext) = 0) Then
+                    ElseIf (i = 1) And (InStr("AHKLOQRUX", sNext) = 0) Then
                         code = code & "8"
-                    End If
-                    If InStr("AHKOQUX", sNext) = 0 Then
+                    ElseIf InStr("AHKOQUX", sNext) = 0 Then
                         code = code & "8"
                     End If
 
                 ' At the first letter sAkt is empty, and InStr with an empty search string returns
-                ' 1, so a leading X yields 8.
-                Case "X" : If InStr("CKQ", sAkt) = 0 Then
+                ' 1, so the first letter is checked on its own: a leading X yields 48.
+                Case "X" : If i = 1 Or InStr("CKQ", sAkt) = 0 Then
                         code = code & "48"
                     Else
                         code = code & "8"
@@ -489,10 +485,10 @@ L0:
             If cmds(i).ToUpper.Trim.StartsWith("CODE:") Then
                 ' The code list is wrapped in commas and its blanks are removed, so "CODE:AD, IN"
                 ' becomes ",AD,IN,". DoWork searches for ",IN," with the commas, so one code
-                ' cannot match inside another. The codes keep the casing they were typed in, while
-                ' DoWork compares against capitals.
+                ' cannot match inside another. The codes are put in capitals, as DoWork compares
+                ' against capitals.
                 cmdCodes = "," & cmds(i).Split(":")(1) & ","
-                cmdCodes = cmdCodes.Replace(" ", "")
+                cmdCodes = cmdCodes.Replace(" ", "").ToUpper
             End If
         Next
 
@@ -578,13 +574,15 @@ L0:
         Try
             Dim reader As Data.OleDb.OleDbDataReader = cmd.ExecuteReader
             While reader.Read
-                hsIDs.Add(reader(0))
+                hsIDs.Add(reader(0) & "") 'Ein Datensatz ohne Name (Null) steht im Index unter ""
                 BackgroundWorker1.ReportProgress((count * 100) / res, "Lese Daten (" & sCode & ")")
                 count += 1
             End While
+            reader.Close()
 
 
         Catch
+            Exit Sub 'Namen unvollständig gelesen: sonst würden gültige Indexeinträge gelöscht
         End Try
 
         cmd = New OleDb.OleDbCommand("Select Count(*) FROM  ftIndex WHERE Code=?", dbConn1)
@@ -613,6 +611,7 @@ L0:
                 BackgroundWorker1.ReportProgress((count * 100) / res, "Lösche verwaiste Einträge (" & sCode & ")")
                 count += 1
             End While
+            reader.Close()
 
 
         Catch
@@ -696,6 +695,7 @@ L0:
             BulkCopy.ColumnMappings.Add("Soundex", "Soundex")
             BulkCopy.ColumnMappings.Add("KP", "KP")
             BulkCopy.WriteToServer(dtWords)
+            BulkCopy.Close()
 
         Catch ex As Exception
             Debug.Print(ex.Message)
@@ -782,6 +782,7 @@ L0:
         Catch ex As Exception
             Debug.Print(ex.Message)
         End Try
+        BulkCopy.Close()
 
     End Sub
 
@@ -870,6 +871,7 @@ L0:
             While reader.Read
                 selFields = selFields & reader!Feld & ", "
             End While
+            reader.Close()
 
             If selFields.Length > 2 Then selFields = selFields.Remove(selFields.Length - 2)
 
@@ -913,7 +915,7 @@ L0:
         Try
             reader = cmd.ExecuteReader
             While reader.Read
-                wort = reader!Wort.tolower
+                wort = (reader!Wort & "").ToLower
                 ' Words are lowercased and cut to 50 characters. Two words sharing their first 50
                 ' characters keep the ID of the first one read.
                 If wort.Length > 50 Then
@@ -938,6 +940,7 @@ L0:
 
                 I += 1
             End While
+            reader.Close()
             LoadWordList = thisID + 1
         Catch ex As Exception
             ' -1 signals that the word list could not be read.
@@ -1003,11 +1006,12 @@ L0:
 
             Dim reader As Data.OleDb.OleDbDataReader = cmd.ExecuteReader
             While reader.Read
-                ' The first column is the key. SortedList.Add throws on a duplicate key, and the
-                ' Catch then ends the loading, so later stop words are skipped. Lookups use
-                ' lowercased words against a case-sensitive comparer.
-                ftStop.Add(reader(0), Nothing)
+                ' The first column is the key. A duplicate key is set once more instead of added,
+                ' so it does not end the loading. Lookups use lowercased words against a
+                ' case-sensitive comparer.
+                ftStop(reader(0)) = Nothing
             End While
+            reader.Close()
 
         Catch ex As Exception
         End Try
@@ -1119,6 +1123,7 @@ L0:
 
                 count += 1
             End While
+            reader.Close()
 
         Catch ex As Exception
         End Try
@@ -1176,10 +1181,10 @@ L0:
         dbCommand = New OleDbCommand("Select Count(*) FROM " & sSQL & Strwhere, dbConn)
         count = dbCommand.ExecuteScalar()
 
-        ' Even with nothing to index, update mode still removes orphaned entries; rebuild just
-        ' stops here.
+        ' Even with nothing to index, orphaned entries are still removed; for rebuild, whose word
+        ' IDs start anew, these are all rows of an emptied table.
         If count = 0 Then 'Kein update erforderlich. Verwaiste Einträge trotzdem löschen
-            If mode = 0 Then DeleteOrphans(sCode)
+            DeleteOrphans(sCode)
             BackgroundWorker1.ReportProgress(0, "Fertig")
             Exit Sub
         End If
@@ -1269,8 +1274,9 @@ L0:
 
             ' Cancelling here leaves before the records are stamped and before anything of this
             ' table is written, so the next update picks them up again.
-            If BackgroundWorker1.CancellationPending Then Exit Sub
+            If BackgroundWorker1.CancellationPending Then reader.Close() : Exit Sub
         End While
+        reader.Close()
 
         'Allen Datens?tzen als indiziert markieren
         ExecuteSQL(dbConn, "UPDATE " & sSQL & " SET sysLastFulltext='" & Now.ToString & "'" & Strwhere)
@@ -1323,12 +1329,14 @@ L0:
         ' The mode arrives as an Integer from Form1_Load and as "0" or "1" from the buttons; the
         ' assignment converts both.
         Dim mode As Integer = e.Argument
-        If mode = 0 Then
-            ' Update keeps the stored IDs; LoadWordList returns the highest ID plus one.
+        If mode = 0 Or cmdCodes <> "" Then
+            ' Update, and a rebuild of only some codes, keep the stored IDs, which the index rows
+            ' of the other codes point to; LoadWordList returns the highest ID plus one.
             wordID = LoadWordList() 'Wortliste laden und wordID ermitteln
+            If wordID = -1 Then Exit Sub 'Wortliste nicht lesbar: neue IDs würden gespeicherte doppelt vergeben
         Else
-            ' Rebuild starts with an empty word list and IDs from 1. Because the word table is
-            ' rewritten from ftWords at the end, only words found in this run remain.
+            ' Rebuild of all codes starts with an empty word list and IDs from 1. Because the word
+            ' table is rewritten from ftWords at the end, only words found in this run remain.
             ftWords.Clear()
             dtWords.Clear()
             wordID = 1

@@ -49,7 +49,7 @@ Module modDatabase
         ' OLE DB binds "?" by position, so the parameter name is not used. A Nothing name is sent
         ' as "".
         cmd.Parameters.AddWithValue("@Name", If(sName, ""))
-        s = cmd.ExecuteScalar.ToString
+        s = cmd.ExecuteScalar & "" 'Kein Eintrag ergibt ""
         Return s
     End Function
 
@@ -150,6 +150,7 @@ Module modDatabase
                     If UID = "" Then
                         UID = h.GetValue("UID")
                     End If
+                    h.Close()
                 End If
             End If
 
@@ -229,7 +230,8 @@ Module modDatabase
 
         CurChr = 1
         TempAns = ""
-        Do Until CurChr - 1 = Len(StringToDecode)
+        ' ">=": a "%" among the last two characters moves CurChr past the end.
+        Do Until CurChr - 1 >= Len(StringToDecode)
 
             Select Case Mid(StringToDecode, CurChr, 1)
                 Case "+"

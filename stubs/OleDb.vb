@@ -216,5 +216,11 @@ Namespace Global.System.Data.OleDb
         Public Function GetName(ByVal i As Integer) As String
             Return dt.Columns(i).ColumnName
         End Function
+
+        ''' <summary>
+        ''' The result was read whole, so no cursor is left to release.
+        ''' </summary>
+        Public Sub Close()
+        End Sub
     End Class
 End Namespace

@@ -62,5 +62,11 @@ Namespace Global.System.Data.SqlClient
                 End Using
             End Using
         End Sub
+
+        ''' <summary>
+        ''' WriteToServer closes its own connection, so nothing is left to release.
+        ''' </summary>
+        Public Sub Close()
+        End Sub
     End Class
 End Namespace

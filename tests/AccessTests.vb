@@ -45,13 +45,15 @@ Public Class AccessTests
         Using f = Starten(AccessKonfig(sOrdner))
             Klicken(f.Button1, f)
             Dim aVorher = Lesen(Index(), "SELECT Wort, ID FROM ftWorte")
-            ' I-1 ändert sich ohne neues sysLastChange, I-2 einen Monat nach seinem Stempel.
+            ' I-1 ändert sich ohne neues sysLastChange, I-2 einen Monat nach seinem Stempel; ein Datensatz
+            ' ohne Name wird als erster gelesen, ein Wort ohne Text als letztes.
             Ausführen(Daten(), "UPDATE Inventargut SET Titel='Römische Amphore' WHERE Name='I-1';" &
                       "UPDATE Inventargut SET Titel='Bronze Spiegelglas', sysLastChange=@p0 WHERE Name='I-2';" &
-                      "DELETE FROM Adressen", Now.AddMonths(1))
+                      "INSERT INTO Inventargut (rowid, Code, Titel) VALUES (0, 'IN', 'oder'); DELETE FROM Adressen", Now.AddMonths(1))
+            Ausführen(Index(), "INSERT INTO ftWorte (ID, Wort) VALUES (16, NULL)")
             Klicken(f.Button1, f)
 
-            Assert.Equal(Sortiert(aVorher.Concat({"spiegelglas|16"}).ToArray), Lesen(Index(), "SELECT Wort, ID FROM ftWorte"))
+            Assert.Equal(Sortiert(aVorher.Concat({"|16", "spiegelglas|17"}).ToArray), Lesen(Index(), "SELECT Wort, ID FROM ftWorte"))
             Assert.Equal(Sortiert(Indexzeilen.Where(Function(z) z.EndsWith("|I-1")).Concat({"bronze|IN|I-2", "spiegelglas|IN|I-2", "fundort|IN|I-2", "köln|IN|I-2"}).ToArray),
                          Lesen(Index(), IndexAbfrage))
         End Using
@@ -61,7 +63,8 @@ Public Class AccessTests
     Sub Neu_erzeugen_liest_alle_Datensätze_vergibt_IDs_ab_1_und_ersetzt_den_Index()
         Ausführen(Daten(), "UPDATE Inventargut SET sysLastFulltext='2099-01-01 00:00:00'; UPDATE Adressen SET sysLastFulltext='2099-01-01 00:00:00';" &
                   "INSERT INTO sysOptions (Name, Username, Wert) VALUES ('sysLastFulltextRebuild', 'alle', 'alt')")
-        Ausführen(Index(), "INSERT INTO ftWorte (ID, Wort) VALUES (500, 'altwort'); INSERT INTO ftIndex (idWort, Code, Name) VALUES (500, 'IN', 'I-9')")
+        ' Archivalien ist leer: die Zeile seines früheren Datensatzes zeigte sonst auf ein neues Wort 1.
+        Ausführen(Index(), "INSERT INTO ftWorte (ID, Wort) VALUES (500, 'altwort'); INSERT INTO ftIndex (idWort, Code, Name) VALUES (500, 'IN', 'I-9'), (1, 'AR', 'R-1')")
         Using f = Starten(AccessKonfig(sOrdner))
             Klicken(f.Button2, f)
         End Using
@@ -96,5 +99,9 @@ Public Class AccessTests
         Programm(sOrdner, "/REBUILD /SILENT /CODE:AD, IN")
         Assert.Equal(Indexzeilen, Lesen(Index(), IndexAbfrage))
         Assert.Equal(Sortiert("sysLastFulltextRebuild", "sysLastFulltextUpdate"), Lesen(Daten(), "SELECT Name FROM sysOptions"))
+
+        ' Die Zeilen von IN behalten ihre Worte, wenn nur AD neu erzeugt wird.
+        Programm(sOrdner, "/REBUILD /SILENT /CODE:AD")
+        Assert.Equal(Indexzeilen, Lesen(Index(), IndexAbfrage))
     End Sub
 End Class
