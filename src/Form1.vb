@@ -461,8 +461,7 @@ L0:
                 End
             End If
 
-            Dim sConn As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & sDBPath
-            dbConn1 = New System.Data.OleDb.OleDbConnection(sConn)
+            dbConn1 = New OleDbConnection("Provider=" & glbProvider & ";Data Source=" & sDBPath)
             dbConn1.Open()
         Else
             dbConn1 = dbConn

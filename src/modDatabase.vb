@@ -108,7 +108,7 @@ Module modDatabase
                 glbDatenpfad = glbDatenpfad & "\"
             End If
             If FileIO.FileSystem.FileExists(glbDatenpfad & "frdaten.mdb") Then
-                glbConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & glbDatenpfad & "frdaten.mdb"
+                glbConnectionString = "Provider=" & glbProvider & ";Data Source=" & glbDatenpfad & "frdaten.mdb"
                 If glbDatabasePassword <> "" Then
                     glbConnectionString = glbConnectionString & ";Jet OLEDB:Database Password=" & glbDatabasePassword
                 End If
