@@ -43,7 +43,7 @@ Public Class Form1
     Dim wordID As Integer 'Eindeutiger Volltextindex-Identifier (ID) - unabhängig von der jeweiligen Datenbank... (für ODBC-Verbindungen)
 
     ''' <summary>
-    ''' Any error returns False. Callers pass 1, which is text comparison, so matching ignores case.
+    ''' Any error returns False. Callers pass vbTextCompare, so matching ignores case.
     ''' </summary>
     Function strContains(sString, sSubstring, Optional CompareMode = vbTextCompare)
         On Error GoTo L0
@@ -167,7 +167,7 @@ L0:
                 Exit For
             Else
                 If r1.endswith("s") Then
-                    If strContains(vSufEnEr, Mid(sLow, Len(sLow) - 2, 1), 1) Then
+                    If strContains(vSufEnEr, Mid(sLow, Len(sLow) - 2, 1), vbTextCompare) Then
                         sLow = strSub(sLow, 1, Len(sLow) - 1)
                         r1 = strSub(r1, 1, Len(r1) - 1)
                         r2 = strSub(r2, 1, Len(r2) - 1)
@@ -189,7 +189,7 @@ L0:
                 Exit For
             Else
                 If r1.endswith("st") Then
-                    If strContains(vSufSt, strSub(sLow, Len(sLow) - 3, 1), 1) Then
+                    If strContains(vSufSt, strSub(sLow, Len(sLow) - 3, 1), vbTextCompare) Then
                         If Len(sLow) > 5 Then
 
                             sLow = strSub(sLow, 1, Len(sLow) - 2)
@@ -208,8 +208,8 @@ L0:
         For Each sSuffix In vSufEnder
             ' Start is one before the suffix (clamped to 1), so the tail holds the suffix plus one
             ' preceding character, and strContains searches in it.
-            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, 1) Then
-                If strContains(strSub(r2, Len(r2) - Len(sSuffix) - 2, Len(sSuffix)), "ig", 1) Then
+            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, vbTextCompare) Then
+                If strContains(strSub(r2, Len(r2) - Len(sSuffix) - 2, Len(sSuffix)), "ig", vbTextCompare) Then
                     If strSub(sLow, Len(sLow) - Len(sSuffix) - 3, 0) = "e" Then
                         sLow = strSub(sLow, 1, Len(sLow) - Len(sSuffix))
                         r1 = strSub(r1, 1, Len(r1) - Len(sSuffix))
@@ -236,8 +236,8 @@ L0:
         ' ig,ik,isch
         vSufEnder = Split("ig,ik,isch", ",")
         For Each sSuffix In vSufEnder
-            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, 1) Then
-                If strContains(strSub(sLow, Len(sLow) - Len(sSuffix) - 1, 0), "e", 1) Then
+            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, vbTextCompare) Then
+                If strContains(strSub(sLow, Len(sLow) - Len(sSuffix) - 1, 0), "e", vbTextCompare) Then
                 Else
                     sLow = strSub(sLow, 1, Len(sLow) - Len(sSuffix))
                     r1 = strSub(r1, 1, Len(r1) - Len(sSuffix))
@@ -250,10 +250,10 @@ L0:
         ' lich,heit,
         vSufEnder = Split("lich,heit", ",")
         For Each sSuffix In vSufEnder
-            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, 1) Then
+            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, vbTextCompare) Then
                 For Each x In Split("er,en", ",")
 
-                    If strContains(strSub(r1, Len(r1) - Len(sSuffix) - Len(x), 0), x, 1) Then
+                    If strContains(strSub(r1, Len(r1) - Len(sSuffix) - Len(x), 0), x, vbTextCompare) Then
                         sLow = strSub(sLow, 1, Len(sLow) - Len(sSuffix) - Len(x))
                         r1 = strSub(r1, 1, Len(r1) - Len(sSuffix) - Len(x))
                         r2 = strSub(r2, 1, Len(r2) - Len(sSuffix) - Len(x))
@@ -272,9 +272,9 @@ L0:
         ' keit,
         vSufEnder = Split("keit", ",")
         For Each sSuffix In vSufEnder
-            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, 1) Then
+            If strContains(strSub(r2, Len(r2) - Len(sSuffix), 0), sSuffix, vbTextCompare) Then
                 For Each x In Split("er,en", ",")
-                    If strContains(strSub(r1, Len(r1) - Len(sSuffix) - Len(x), 0), x, 1) Then
+                    If strContains(strSub(r1, Len(r1) - Len(sSuffix) - Len(x), 0), x, vbTextCompare) Then
                         sLow = strSub(sLow, 1, Len(sLow) - Len(sSuffix) - Len(x))
 
                         Exit For
