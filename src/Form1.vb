@@ -316,9 +316,9 @@ L0:
 
         sIn = UCase(sIn)
         Dim i
-        Dim S, sAkt, sNext As String
+        Dim S, sPrev, sNext As String
         S = ""
-        sAkt = ""
+        sPrev = ""
         sNext = ""
         Dim code As String = ""
         Dim laststate As String = ""
@@ -326,9 +326,9 @@ L0:
 
 
         For i = 1 To Len(sIn)
-            ' sAkt is the previous letter and sNext the following one. At the last letter sNext
+            ' sPrev is the previous letter and sNext the following one. At the last letter sNext
             ' keeps the value read one step earlier, which is that same letter.
-            If i > 1 Then sAkt = S
+            If i > 1 Then sPrev = S
             If i < Len(sIn) Then sNext = Mid(sIn, i + 1, 1)
             S = Mid(sIn, i, 1)
             Select Case S
@@ -352,9 +352,9 @@ L0:
                 ' C=4, R=7, L=5, so "475", and "CLAUS" gives C=4, L=5, S=8, so "458".
                 Case "C" : If (i = 1) And (InStr("AHKLOQRUX", sNext) > 0) Then
                         code = code & "4"
-                    ElseIf sAkt <> "S" And sAkt <> "Z" And InStr("AHKOQUX", sNext) > 0 Then
+                    ElseIf sPrev <> "S" And sPrev <> "Z" And InStr("AHKOQUX", sNext) > 0 Then
                         code = code & "4"
-                    ElseIf sAkt = "S" Or sAkt = "Z" Then
+                    ElseIf sPrev = "S" Or sPrev = "Z" Then
                         code = code & "8"
                     ElseIf (i = 1) And (InStr("AHKLOQRUX", sNext) = 0) Then
                         code = code & "8"
@@ -362,9 +362,9 @@ L0:
                         code = code & "8"
                     End If
 
-                ' At the first letter sAkt is empty, and InStr with an empty search string returns
+                ' At the first letter sPrev is empty, and InStr with an empty search string returns
                 ' 1, so the first letter is checked on its own: a leading X yields 48.
-                Case "X" : If i = 1 Or InStr("CKQ", sAkt) = 0 Then
+                Case "X" : If i = 1 Or InStr("CKQ", sPrev) = 0 Then
                         code = code & "48"
                     Else
                         code = code & "8"
@@ -522,7 +522,7 @@ L0:
 
 
     Function GetTableFromCode(sCode As String) As String
-        Dim ssCode As String = "AD AR AV FO AP TO IN SC NA "
+        Dim sCodes As String = "AD AR AV FO AP TO IN SC NA "
         Dim sTables As String() = {"Adressen", "Archivalien", "AVMedien", "Fotomaterial", "Aktenplan", "Tonträger", "Inventargut", "Schriftgut", "Naturkunde"}
 
         Try
@@ -530,7 +530,7 @@ L0:
             ' Each code takes three characters including its blank, so IndexOf \ 3 gives the array
             ' slot. For example, "fo" becomes "FO" at 9, and 9 \ 3 = 3 gives Fotomaterial. Both
             ' lists must stay in the same order.
-            GetTableFromCode = sTables(ssCode.IndexOf(sCode.ToUpper) \ 3)
+            GetTableFromCode = sTables(sCodes.IndexOf(sCode.ToUpper) \ 3)
         Catch ex As Exception
             GetTableFromCode = ""
         End Try
@@ -1132,12 +1132,12 @@ L0:
 
     Sub IndexTable(sCode As String, Optional mode As Integer = 0)
         Dim trenn As String = ",.'""`!@#$%^&*()_-+=?"
-        Dim sSQL As String
+        Dim SrcTbl As String
         Dim FieldValue As String
         Dim sWort As String
         Dim i As Object
         Dim cnt As Integer = 0
-        Dim sorg
+        Dim sName
         Dim dbCommand As OleDbCommand
 
         Dim counter As Long
@@ -1166,8 +1166,7 @@ L0:
         ftIndex.Clear()
         dtIndex.Clear()
 
-        sSQL = GetTableFromCode(sCode) 'Sicherstellen dass die Tabellen-prefixe beachtet werden!!!
-        sSQL = GetTableName(sSQL)
+        SrcTbl = GetTableName(GetTableFromCode(sCode)) 'Sicherstellen dass die Tabellen-prefixe beachtet werden!!!
 
         Dim Strwhere As String = ""
         ' Update mode reads only records changed since their last indexing or never indexed;
@@ -1177,7 +1176,7 @@ L0:
 
         'Anz. der zu aktuallisierenden record ermitteln
 
-        dbCommand = New OleDbCommand("Select Count(*) FROM " & sSQL & Strwhere, dbConn)
+        dbCommand = New OleDbCommand("Select Count(*) FROM " & SrcTbl & Strwhere, dbConn)
         count = dbCommand.ExecuteScalar()
 
         ' Even with nothing to index, orphaned entries are still removed; for rebuild, whose word
@@ -1188,7 +1187,7 @@ L0:
             Exit Sub
         End If
 
-        dbCommand = New OleDbCommand("Select " & LoadFieldList(sCode) & " FROM " & sSQL & Strwhere, dbConn)
+        dbCommand = New OleDbCommand("Select " & LoadFieldList(sCode) & " FROM " & SrcTbl & Strwhere, dbConn)
 
         reader = dbCommand.ExecuteReader
 
@@ -1201,11 +1200,11 @@ L0:
 
             Try
                 sCode = reader("Code") & ""
-                sorg = reader("Name") & ""
+                sName = reader("Name") & ""
 
                 ' The key is Code and Name joined without a separator. IndexSKK looks records up
                 ' by the same concatenation.
-                ftRecords.Add(sCode & sorg)
+                ftRecords.Add(sCode & sName)
 
                 For i = 0 To reader.FieldCount - 1
                     sWort = reader.GetName(i)
@@ -1256,7 +1255,7 @@ L0:
                                 sWort = sWort.Replace("9_", "9.")
 
                                 If Not ftStop.Contains(sWort) Then
-                                    AddWord(sWort, sCode, sorg)
+                                    AddWord(sWort, sCode, sName)
                                 End If
                             End If
                         Next
@@ -1269,7 +1268,7 @@ L0:
             End Try
             counter += 1
 
-            BackgroundWorker1.ReportProgress((counter * 100) / count, "Indiziere " & sSQL)
+            BackgroundWorker1.ReportProgress((counter * 100) / count, "Indiziere " & SrcTbl)
 
             ' Cancelling here leaves before the records are stamped and before anything of this
             ' table is written, so the next update picks them up again.
@@ -1278,7 +1277,7 @@ L0:
         reader.Close()
 
         'Allen Datens?tzen als indiziert markieren
-        ExecuteSQL(dbConn, "UPDATE " & sSQL & " SET sysLastFulltext='" & Now.ToString & "'" & Strwhere)
+        ExecuteSQL(dbConn, "UPDATE " & SrcTbl & " SET sysLastFulltext='" & Now.ToString & "'" & Strwhere)
 
         ' IndexSKK must run after the record loop, because it only indexes records collected in
         ' ftRecords during that loop.
@@ -1293,7 +1292,7 @@ L0:
         End If
 
         'Verwaiste Einträge im Index löschen.
-        BackgroundWorker1.ReportProgress(0, "Lösche verwaiste Einträge " & sSQL)
+        BackgroundWorker1.ReportProgress(0, "Lösche verwaiste Einträge " & SrcTbl)
         DeleteOrphans(sCode)
 
         If BackgroundWorker1.CancellationPending Then Exit Sub
@@ -1386,9 +1385,9 @@ L0:
             ToolStripProgressBar1.Value = e.ProgressPercentage
             ' Many reports repeat the same text, so the label is only set and the strip refreshed
             ' when the text changes.
-            If e.UserState <> m2 Then
+            If e.UserState <> sLastStatus Then
                 ToolStripStatusLabel1.Text = e.UserState
-                m2 = e.UserState
+                sLastStatus = e.UserState
                 StatusStrip1.Refresh()
             End If
             ToolStripStatusLabel1.Invalidate()
@@ -1398,7 +1397,7 @@ L0:
 
     End Sub
 
-    Dim m2 As String
+    Dim sLastStatus As String
 
     Private Sub BackgroundWorker1_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
         ToolStripProgressBar1.Visible = False

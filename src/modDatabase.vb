@@ -303,30 +303,30 @@ Module modDatabase
     Public Sub Connect()
         Dim i As Integer
         Dim Sect As String
-        Dim exemal As String
+        Dim sConfigFile As String
 
         ' If the config file is missing, dbConn stays Nothing.
         dbConn = Nothing
         If glbConfigFile = "" Then
-            exemal = Application.ExecutablePath
-            exemal = exemal.Substring(0, exemal.LastIndexOf(Path.DirectorySeparatorChar))
-            exemal = exemal & "\frprog.mdb.config"
+            sConfigFile = Application.ExecutablePath
+            sConfigFile = sConfigFile.Substring(0, sConfigFile.LastIndexOf(Path.DirectorySeparatorChar))
+            sConfigFile = sConfigFile & "\frprog.mdb.config"
         Else
-            exemal = glbConfigFile
+            sConfigFile = glbConfigFile
         End If
 
-        If FileIO.FileSystem.FileExists(exemal) Then
+        If FileIO.FileSystem.FileExists(sConfigFile) Then
             ' Each read returns at most 159 characters. Taking only the first i characters drops
             ' leftovers from the previous read in the shared buffer. A missing key returns 0 and
             ' leaves the global unchanged.
             Sect = Space(160)
-            i = GetPrivateProfileString("Einstellungen", "Datenanbindung", "", Sect, Len(Sect), exemal)
+            i = GetPrivateProfileString("Einstellungen", "Datenanbindung", "", Sect, Len(Sect), sConfigFile)
             If i > 0 Then glbDatenanbindung = Sect.Substring(0, i)
-            i = GetPrivateProfileString("Einstellungen", "Datenconnect", "", Sect, Len(Sect), exemal)
+            i = GetPrivateProfileString("Einstellungen", "Datenconnect", "", Sect, Len(Sect), sConfigFile)
             If i > 0 Then glbDatenconnect = Sect.Substring(0, i)
-            i = GetPrivateProfileString("Einstellungen", "Datenpfad", "", Sect, Len(Sect), exemal)
+            i = GetPrivateProfileString("Einstellungen", "Datenpfad", "", Sect, Len(Sect), sConfigFile)
             If i > 0 Then glbDatenpfad = Sect.Substring(0, i)
-            i = GetPrivateProfileString("Einstellungen", "Database Password", "", Sect, Len(Sect), exemal)
+            i = GetPrivateProfileString("Einstellungen", "Database Password", "", Sect, Len(Sect), sConfigFile)
             If i > 0 Then glbDatabasePassword = Sect.Substring(0, i).Trim
             glbDatabasePassword = Crypto.DecryptINI(glbDatabasePassword, "INI_KEY_PLACEHOLDER")
             OpenConnection()
