@@ -422,7 +422,7 @@ L0:
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If Not dbConn1 Is Nothing Then Exit Sub 'Mono lädt das Formular erneut, wenn ShowInTaskbar das Fenster neu erzeugt.
-        ToolStripStatusLabel1.Text = "Version:" & Application.ProductVersion & ""
+        ToolStripStatusLabel1.Text = "Version:" & Application.ProductVersion
 
         ftWords = New Dictionary(Of String, Integer)  'Array das die Wortliste enthält.
         ftIndex = New HashSet(Of String)
@@ -621,13 +621,13 @@ L0:
         ' SQL Server empties the tables with TRUNCATE. Access SQL has no TRUNCATE TABLE, so DELETE
         ' FROM is used there.
         If IsODBC Then
-            Dim sSQL As Object
+            Dim sSQL As String
             sSQL = "TRUNCATE TABLE " & GetTableName("ftWorte")
             ExecuteSQL(dbConn1, sSQL)
             sSQL = "TRUNCATE TABLE " & GetTableName("ftIndex")
             ExecuteSQL(dbConn1, sSQL)
         Else
-            Dim sSQL As Object
+            Dim sSQL As String
             sSQL = "DELETE FROM " & GetTableName("ftWorte")
             ExecuteSQL(dbConn1, sSQL)
             sSQL = "DELETE FROM " & GetTableName("ftIndex")
@@ -664,7 +664,7 @@ L0:
             BackgroundWorker1.ReportProgress((count * 100) / ftWords.Count, "Schreibe Wortliste")
             count += 1
         Next
-        BackgroundWorker1.ReportProgress(0, "Version: " & Application.ProductVersion & "")
+        BackgroundWorker1.ReportProgress(0, "Version: " & Application.ProductVersion)
 
     End Sub
     Sub WriteWordsToFileWithBulkCopy(sCode As String)
@@ -699,7 +699,7 @@ L0:
         Catch ex As Exception
             Debug.Print(ex.Message)
         End Try
-        BackgroundWorker1.ReportProgress(0, "Version: " & Application.ProductVersion & "")
+        BackgroundWorker1.ReportProgress(0, "Version: " & Application.ProductVersion)
 
     End Sub
 
@@ -1135,7 +1135,7 @@ L0:
         Dim SrcTbl As String
         Dim FieldValue As String
         Dim sWort As String
-        Dim i As Object
+        Dim i As Integer
         Dim cnt As Integer = 0
         Dim sName
         Dim dbCommand As OleDbCommand

@@ -29,7 +29,6 @@ Module modDatabase
     ''' was ever created. Opens the connection if it is closed.
     ''' </summary>
     Public Function GetOption(ByVal sName As String)
-        Dim s As String
         Dim tblOwner As String
         Dim tbl As String = "sysOptions"
         Dim cmd As OleDbCommand
@@ -49,15 +48,11 @@ Module modDatabase
         ' OLE DB binds "?" by position, so the parameter name is not used. A Nothing name is sent
         ' as "".
         cmd.Parameters.AddWithValue("@Name", If(sName, ""))
-        s = cmd.ExecuteScalar & "" 'Kein Eintrag ergibt ""
-        Return s
+        Return cmd.ExecuteScalar & "" 'Kein Eintrag ergibt ""
     End Function
 
     Public Function Escape(ByVal sIn As String) As String
-        Dim s As String
-
-        s = sIn.Replace("'", "''")
-        Return s
+        Return sIn.Replace("'", "''")
     End Function
 
     ''' <summary>
