@@ -1,7 +1,7 @@
 Imports System.Data.Common
 
 ''' <summary>
-''' Die Jobs auf dem Access-Weg: frdaten.mdb und frindex.mdb sind SQLite-Dateien (stubs/OleDb.vb).
+''' Start, Aktualisieren, Neu erzeugen, Entfernen und unbeaufsichtigte Läufe auf dem Access-Weg: frdaten.mdb und frindex.mdb sind SQLite-Dateien (stubs/OleDb.vb).
 ''' </summary>
 Public Class AccessTests
     Private ReadOnly sOrdner As String = AccessOrdner()

@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Die Jobs auf dem SQL-Server-Weg: PostgreSQL aus .ci/postgres, SqlBulkCopy aus stubs/SqlBulkCopy.vb.
+''' Aktualisieren, Neu erzeugen, Entfernen und DSN auf dem SQL-Server-Weg: PostgreSQL aus .ci/postgres, SqlBulkCopy aus stubs/SqlBulkCopy.vb.
 ''' </summary>
 Public Class SqlServerTests
     ' Datenconnect "Server=localhost;Database=frdaten;UID=frvolltext;PWD=frvolltext", verschlüsselt.

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Die Hilfsfunktionen von modDatabase, die kein Job aufruft.
+''' Die Hilfsfunktionen von modDatabase, die das Programm selbst nicht aufruft.
 ''' </summary>
 Public Class modDatabaseTests
     <Fact>
